@@ -56,7 +56,7 @@ Public Class CDownload
                 Dim proxyInfo As IWebProxy
                 Dim requestStream As StreamReader
                 If proxy = True Then
-                    proxyInfo = WebProxy.GetDefaultProxy
+                    proxyInfo = New WebProxy(proxyServer, proxyPort)
                     CType(proxyInfo, WebProxy).BypassProxyOnLocal = True
                     ' This sets the default proxy for the whole process, so later requests use it
                     ' too.
@@ -67,10 +67,10 @@ Public Class CDownload
                 ' address names the file.
                 request.AllowAutoRedirect = True
                 If normalUserName <> Nothing Then
-                    request.Credentials = New CredentialCache
+                    request.Credentials = New NetworkCredential(normalUserName, normalPassword)
                 End If
                 If proxyUserName <> Nothing Then
-                    request.Credentials = New CredentialCache
+                    request.Proxy.Credentials = New NetworkCredential(proxyUserName, proxyPassword)
                 End If
                 Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 Dim realPath As String = response.ResponseUri.AbsolutePath
