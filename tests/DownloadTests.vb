@@ -18,12 +18,12 @@ Public Class DownloadTests
         listener.Prefixes.Add(address)
         listener.Start()
         ThreadPool.QueueUserWorkItem(Sub(state)
-                                         Do
-                                             Dim context As HttpListenerContext = listener.GetContext()
-                                             answer(context)
-                                             context.Response.Close()
-                                         Loop
-                                     End Sub)
+            Do
+                Dim context As HttpListenerContext = listener.GetContext()
+                answer(context)
+                context.Response.Close()
+            Loop
+        End Sub)
         Return address
     End Function
 
@@ -68,12 +68,12 @@ Public Class DownloadTests
     <Fact>
     Public Sub FileIsNamedFromTheFinalAddressOrDefaultHtm()
         Dim url As String = Serve(Sub(c)
-                                      If c.Request.Url.AbsolutePath = "/old.txt" Then
-                                          c.Response.Redirect(New Uri(c.Request.Url, "/files/new.txt").ToString())
-                                      Else
-                                          Send(c, c.Request.Url.AbsolutePath)
-                                      End If
-                                  End Sub)
+            If c.Request.Url.AbsolutePath = "/old.txt" Then
+                c.Response.Redirect(New Uri(c.Request.Url, "/files/new.txt").ToString())
+            Else
+                Send(c, c.Request.Url.AbsolutePath)
+            End If
+        End Sub)
         Download(url & "old.txt")
         Download(url)
         Assert.Equal("/files/new.txt", File.ReadAllText(Path.Combine(folder, "new.txt")))
@@ -113,17 +113,17 @@ Public Class DownloadTests
     <Fact>
     Public Sub LoginReachesTheServer()
         Dim url As String = Serve(Sub(c)
-                                      Dim login As HttpListenerBasicIdentity = CType(c.User.Identity, HttpListenerBasicIdentity)
-                                      If login.Name = "ann" AndAlso login.Password = "secret" Then Send(c, "private") Else c.Response.StatusCode = 401
-                                  End Sub, AuthenticationSchemes.Basic) & "p.txt"
+            Dim login As HttpListenerBasicIdentity = CType(c.User.Identity, HttpListenerBasicIdentity)
+            If login.Name = "ann" AndAlso login.Password = "secret" Then Send(c, "private") Else c.Response.StatusCode = 401
+        End Sub, AuthenticationSchemes.Basic) & "p.txt"
         Dim form As frmFileDownload = Download(url, Sub(f) f.txtUserName.Text = "ann")
         Assert.Contains("(401)", form.lblStatus.Text)
         Assert.True(form.btnDownload.Enabled)
         Assert.Empty(Directory.GetFiles(folder))
         Download(url, Sub(f)
-                          f.txtUserName.Text = "ann"
-                          f.txtPassword.Text = "secret"
-                      End Sub)
+            f.txtUserName.Text = "ann"
+            f.txtPassword.Text = "secret"
+        End Sub)
         Assert.Equal("private", File.ReadAllText(Path.Combine(folder, "p.txt")))
     End Sub
 
@@ -133,28 +133,28 @@ Public Class DownloadTests
         proxy.Start()
         Dim requestLine As String = Nothing
         ThreadPool.QueueUserWorkItem(Sub(state)
-                                         Do
-                                             Using client As TcpClient = proxy.AcceptTcpClient()
-                                                 Dim reader As New StreamReader(client.GetStream())
-                                                 Dim line As String = reader.ReadLine()
-                                                 If requestLine Is Nothing Then requestLine = line
-                                                 Dim answer As String = "407 Proxy Authentication Required" & vbCrLf & "Proxy-Authenticate: Basic realm=""proxy"""
-                                                 Do While line <> ""
-                                                     If line = "Proxy-Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("pat:pw")) Then answer = "200 OK"
-                                                     line = reader.ReadLine()
-                                                 Loop
-                                                 Dim bytes() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & answer & vbCrLf & "Connection: close" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "text")
-                                                 client.GetStream().Write(bytes, 0, bytes.Length)
-                                             End Using
-                                         Loop
-                                     End Sub)
+            Do
+                Using client As TcpClient = proxy.AcceptTcpClient()
+                    Dim reader As New StreamReader(client.GetStream())
+                    Dim line As String = reader.ReadLine()
+                    If requestLine Is Nothing Then requestLine = line
+                    Dim answer As String = "407 Proxy Authentication Required" & vbCrLf & "Proxy-Authenticate: Basic realm=""proxy"""
+                    Do While line <> ""
+                        If line = "Proxy-Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("pat:pw")) Then answer = "200 OK"
+                        line = reader.ReadLine()
+                    Loop
+                    Dim bytes() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & answer & vbCrLf & "Connection: close" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "text")
+                    client.GetStream().Write(bytes, 0, bytes.Length)
+                End Using
+            Loop
+        End Sub)
         Dim fill As Action(Of frmFileDownload) = Sub(f)
-                                                     f.chkUseProxy.Checked = True
-                                                     f.txtProxyServer.Text = "127.0.0.1"
-                                                     f.numProxyPort.Value = CType(proxy.LocalEndpoint, IPEndPoint).Port
-                                                     f.txtProxyUserName.Text = "pat"
-                                                     f.txtProxyPassword.Text = "pw"
-                                                 End Sub
+            f.chkUseProxy.Checked = True
+            f.txtProxyServer.Text = "127.0.0.1"
+            f.numProxyPort.Value = CType(proxy.LocalEndpoint, IPEndPoint).Port
+            f.txtProxyUserName.Text = "pat"
+            f.txtProxyPassword.Text = "pw"
+        End Sub
         ' A name without a dot is local and bypasses the proxy, so the proxy's first request is the next.
         Download("http://nodots/p.txt", fill)
         Download("http://files.example.test/p.txt", fill)
