@@ -128,7 +128,7 @@ Public Class CDownload
                         requestPermissions = New FileIOPermission(FileIOPermissionAccess.AllAccess, destinationPath)
                         ' CreateNew throws if the file exists, so the delete above must come
                         ' first.
-                        pfileWriter = New StreamWriter(New FileStream(sFile, FileMode.CreateNew, FileAccess.Write, FileShare.None))
+                        pfileWriter = New StreamWriter(New FileStream(sFile, FileMode.CreateNew, FileAccess.Write, FileShare.None), Encoding.GetEncoding(28591))
 
                     Catch ae As ArgumentNullException
                         bSuccess = True
@@ -147,13 +147,15 @@ Public Class CDownload
                     frmMain.EnableDownloadAgainAfterError(ioe)
 
                 End Try
-                requestStream = New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.ASCII)
+                ' Latin-1 maps each byte to one character and back, and no byte order mark is taken
+                ' away, so the file gets the bytes as sent.
+                requestStream = New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.GetEncoding(28591), False)
                 Dim nRead As Int32
                 nRead = requestStream.Read(c, 0, l)
 
                 Do While nRead > 0
                     pfileWriter.Write(c, 0, nRead)
-                    ' length counts down the characters still expected: 3000 becomes 1976 after
+                    ' length counts down the bytes still expected: 3000 becomes 1976 after
                     ' the first full read of 1024.
                     length -= nRead
                     frmMain.HandleStatus(CInt(length), True)

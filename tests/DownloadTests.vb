@@ -28,7 +28,7 @@ Public Class DownloadTests
     End Function
 
     Private Shared Sub Send(ByVal context As HttpListenerContext, ByVal text As String)
-        Dim bytes() As Byte = Encoding.ASCII.GetBytes(text)
+        Dim bytes() As Byte = Encoding.UTF8.GetBytes(text)
         context.Response.ContentLength64 = bytes.Length
         context.Response.OutputStream.Write(bytes, 0, bytes.Length)
     End Sub
@@ -58,9 +58,10 @@ Public Class DownloadTests
 
     <Fact>
     Public Sub DownloadSavesTheServedTextAndShowsCompletion()
-        Dim text As String = New String("x"c, 3000)
+        ' UTF-8 with a byte order mark: the file must get every byte as sent.
+        Dim text As String = ChrW(&HFEFF) & "café" & New String("x"c, 3000)
         Dim form As frmFileDownload = Download(Serve(Sub(c) Send(c, text)) & "files/a.txt")
-        Assert.Equal(text, File.ReadAllText(Path.Combine(folder, "a.txt")))
+        Assert.Equal(Encoding.UTF8.GetBytes(text), File.ReadAllBytes(Path.Combine(folder, "a.txt")))
         Assert.Equal("Download complete", form.lblStatus.Text)
         Assert.True(form.btnDownload.Enabled)
     End Sub
