@@ -48,6 +48,7 @@ Public Class CDownload
         Dim c() As Char = New [Char](l + 1) {}
         Dim count As Integer = 0
         Dim bSuccess As Boolean = False
+        Dim response As HttpWebResponse = Nothing
         ' Every path through the Try sets bSuccess, so the body runs once. An error ends the loop
         ' instead of retrying.
         Do While bSuccess = False
@@ -72,7 +73,7 @@ Public Class CDownload
                 If proxyUserName <> Nothing Then
                     request.Proxy.Credentials = New NetworkCredential(proxyUserName, proxyPassword)
                 End If
-                Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                response = CType(request.GetResponse(), HttpWebResponse)
                 Dim realPath As String = response.ResponseUri.AbsolutePath
                 ' InStrRev is 1-based, so a Substring at that position takes the text after the
                 ' last slash. "/files/a.zip" gives 7 and "a.zip". A bare "/" falls back to
@@ -172,6 +173,9 @@ Public Class CDownload
                     Console.WriteLine(wex.Message)
                     Console.WriteLine()
                 End If
+                If Not (wex.Response Is Nothing) Then
+                    wex.Response.Close()
+                End If
                 bSuccess = True
                 frmMain.EnableDownloadAgainAfterError(wex)
             Catch uriEx As UriFormatException
@@ -187,6 +191,10 @@ Public Class CDownload
                 ' download may never be written.
                 If Not (pfileWriter Is Nothing) Then
                     pfileWriter.Close()
+                End If
+                ' Closing the response frees its connection for the next download from this host.
+                If Not (response Is Nothing) Then
+                    response.Close()
                 End If
             End Try
         Loop

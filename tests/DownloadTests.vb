@@ -103,6 +103,8 @@ Public Class DownloadTests
         Dim url As String = Serve(Sub(c) Send(c, "new")) & "a.txt"
         Dim target As String = Path.Combine(folder, "a.txt")
         File.WriteAllText(target, "old")
+        ' Each refused download must free its connection, or the third one to the host waits.
+        Download(url, answer:=DialogResult.Cancel)
         Dim form As frmFileDownload = Download(url, answer:=DialogResult.Cancel)
         Assert.Equal("File exists change the file name before downloading", form.lblStatus.Text)
         Assert.Equal("old", File.ReadAllText(target))
