@@ -93,7 +93,7 @@ Public Class CDownload
 
                 ' ContentLength is -1 when the server sends no length, and that value is passed on
                 ' unchanged.
-                frmMain.HandleStatus(CInt(length), False)
+                frmMain.HandleStatus(length, False)
                 If Downloadedfile.Length >= 3 Then
                     Dim index As Int32 = Downloadedfile.LastIndexOf("\")
                     If index = Downloadedfile.Length Then
@@ -159,7 +159,7 @@ Public Class CDownload
                     ' length counts down the bytes still expected: 3000 becomes 1976 after
                     ' the first full read of 1024.
                     length -= nRead
-                    frmMain.HandleStatus(CInt(length), True)
+                    frmMain.HandleStatus(length, True)
                     nRead = requestStream.Read(c, 0, l)
                 Loop
                 ' A final 0 tells the form the transfer is complete.

@@ -41,9 +41,9 @@ Public Class frmFileDownload
 
     ' Called on the download thread. Once Download is enabled again the download has ended, and
     ' later reports of it are ignored, so the status keeps its first error.
-    Public Sub HandleStatus(ByVal length As Integer, ByVal running As Boolean)
+    Public Sub HandleStatus(ByVal length As Long, ByVal running As Boolean)
         If InvokeRequired Then
-            BeginInvoke(New Action(Of Integer, Boolean)(AddressOf HandleStatus), length, running)
+            BeginInvoke(New Action(Of Long, Boolean)(AddressOf HandleStatus), length, running)
         ElseIf btnDownload.Enabled Then
         ElseIf Not running Then
             lblStatus.Text = "Size: " & length & " bytes"

@@ -64,6 +64,13 @@ Public Class DownloadTests
         Assert.Equal(Encoding.UTF8.GetBytes(text), File.ReadAllBytes(Path.Combine(folder, "a.txt")))
         Assert.Equal("Download complete", form.lblStatus.Text)
         Assert.True(form.btnDownload.Enabled)
+        ' A length over 2 GB is counted too; this server breaks off after the first bytes.
+        Download(Serve(Sub(c)
+            c.Response.ContentLength64 = 3000000000L
+            c.Response.OutputStream.Write(Encoding.ASCII.GetBytes("start"), 0, 5)
+            c.Response.Abort()
+        End Sub) & "big.iso")
+        Assert.Equal("start", File.ReadAllText(Path.Combine(folder, "big.iso")))
     End Sub
 
     <Fact>
