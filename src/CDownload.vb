@@ -148,6 +148,8 @@ Public Class CDownload
                     frmMain.EnableDownloadAgainAfterError(ioe)
 
                 End Try
+                ' Nothing is read once the file could not be opened; that error is already reported.
+                If pfileWriter Is Nothing Then Exit Try
                 ' Latin-1 maps each byte to one character and back, and no byte order mark is taken
                 ' away, so the file gets the bytes as sent.
                 requestStream = New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.GetEncoding(28591), False)

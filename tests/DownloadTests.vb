@@ -98,7 +98,6 @@ Public Class DownloadTests
         form = Download(url & "gone.txt")
         Assert.Contains("(404)", form.lblStatus.Text)
         Assert.True(form.btnDownload.Enabled)
-        ' The folder error stays, not the NullReferenceException that CDownload reports after it.
         form = Download(url & "a.txt", Sub(f) f.txtFolder.Text = Path.Combine(folder, "missing"))
         Assert.Contains("missing", form.lblStatus.Text)
         Assert.True(form.btnDownload.Enabled)
