@@ -45,8 +45,7 @@ Public Class CDownload
 
     Public Sub downloadFile()
         Dim l As Integer = 1024
-        Dim c() As Char = New [Char](l + 1) {}
-        Dim count As Integer = 0
+        Dim c() As Char = New Char(l + 1) {}
         Dim bSuccess As Boolean = False
         Dim response As HttpWebResponse = Nothing
         ' Every path through the Try sets bSuccess, so the body runs once. An error ends the loop
@@ -169,8 +168,7 @@ Public Class CDownload
             Catch wex As WebException
                 Console.WriteLine("A WebException has been caught!")
                 Console.WriteLine(wex.ToString())
-                Dim status As WebExceptionStatus = CType(wex.Status, System.Net.WebExceptionStatus)
-                If status = WebExceptionStatus.ProtocolError Then
+                If wex.Status = WebExceptionStatus.ProtocolError Then
                     Console.Write("The protocol error returned by the server is ")
                     Console.WriteLine(wex.Message)
                     Console.WriteLine()
