@@ -54,7 +54,7 @@ Public Class CDownload
             Try
 
                 Dim proxyInfo As IWebProxy
-                Dim requestStream As StreamReader
+                Dim responseReader As StreamReader
                 If proxy = True Then
                     proxyInfo = New WebProxy(proxyServer, proxyPort)
                     CType(proxyInfo, WebProxy).BypassProxyOnLocal = True
@@ -151,9 +151,9 @@ Public Class CDownload
                 If pfileWriter Is Nothing Then Exit Try
                 ' Latin-1 maps each byte to one character and back, and no byte order mark is taken
                 ' away, so the file gets the bytes as sent.
-                requestStream = New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.GetEncoding(28591), False)
+                responseReader = New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.GetEncoding(28591), False)
                 Dim nRead As Int32
-                nRead = requestStream.Read(c, 0, l)
+                nRead = responseReader.Read(c, 0, l)
 
                 Do While nRead > 0
                     pfileWriter.Write(c, 0, nRead)
@@ -161,7 +161,7 @@ Public Class CDownload
                     ' the first full read of 1024.
                     length -= nRead
                     frmMain.HandleStatus(length, True)
-                    nRead = requestStream.Read(c, 0, l)
+                    nRead = responseReader.Read(c, 0, l)
                 Loop
                 ' A final 0 tells the form the transfer is complete.
                 frmMain.HandleStatus(0, True)
