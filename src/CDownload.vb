@@ -16,12 +16,12 @@ Public Class CDownload
     Private ReadOnly proxyUserName As String
     Private ReadOnly proxyPassword As String
     Private ReadOnly proxyPort As Int32
-    Private ReadOnly Downloadedfile As String
+    Private ReadOnly DownloadFolder As String
     Private ReadOnly frmMain As frmFileDownload = Nothing
     Private pfileWriter As StreamWriter = Nothing
     Private sFile As String = Nothing
 
-    Public Sub New(ByVal url As String, ByVal normalUser As String, ByVal normalPass As String, ByVal proxy As Boolean, ByVal proxyServer As String, ByVal proxyPort As Int32, ByVal proxyUser As String, ByVal proxyPass As String, ByVal fileNameOnDisk As String, ByVal frmMain As frmFileDownload)
+    Public Sub New(ByVal url As String, ByVal normalUser As String, ByVal normalPass As String, ByVal proxy As Boolean, ByVal proxyServer As String, ByVal proxyPort As Int32, ByVal proxyUser As String, ByVal proxyPass As String, ByVal folderOnDisk As String, ByVal frmMain As frmFileDownload)
         UriToResolve = url
         normalUserName = normalUser
         normalPassword = normalPass
@@ -30,7 +30,7 @@ Public Class CDownload
         proxyUserName = proxyUser
         proxyPassword = proxyPass
         Me.proxyPort = proxyPort
-        Downloadedfile = fileNameOnDisk
+        DownloadFolder = folderOnDisk
         Me.frmMain = frmMain
     End Sub
 
@@ -39,8 +39,8 @@ Public Class CDownload
         Me.New(url, Nothing, Nothing, False, Nothing, 0, Nothing, Nothing, "C:\temp\", frmMain)
     End Sub
 
-    Public Sub New(ByVal fileURL As String, ByVal fileNameOnDisk As String, ByVal frmMain As frmFileDownload)
-        Me.New(fileURL, Nothing, Nothing, False, Nothing, 0, Nothing, Nothing, fileNameOnDisk, frmMain)
+    Public Sub New(ByVal fileURL As String, ByVal folderOnDisk As String, ByVal frmMain As frmFileDownload)
+        Me.New(fileURL, Nothing, Nothing, False, Nothing, 0, Nothing, Nothing, folderOnDisk, frmMain)
     End Sub
 
     Public Sub downloadFile()
@@ -93,19 +93,19 @@ Public Class CDownload
                 ' ContentLength is -1 when the server sends no length, and that value is passed on
                 ' unchanged.
                 frmMain.HandleStatus(length, False)
-                If Downloadedfile.Length >= 3 Then
-                    Dim index As Int32 = Downloadedfile.LastIndexOf("\")
-                    If index = Downloadedfile.Length Then
-                        destinationPath = Downloadedfile
-                        sFile = Downloadedfile + fileName
+                If DownloadFolder.Length >= 3 Then
+                    Dim index As Int32 = DownloadFolder.LastIndexOf("\")
+                    If index = DownloadFolder.Length Then
+                        destinationPath = DownloadFolder
+                        sFile = DownloadFolder + fileName
                     Else
                         ' destinationPath is still Nothing here, which VB compares equal to "". So
-                        ' the folder comes from Downloadedfile, and "C:\temp" becomes "C:\temp\".
+                        ' the folder comes from DownloadFolder, and "C:\temp" becomes "C:\temp\".
                         If (destinationPath = "") Then
-                            destinationPath = Downloadedfile
+                            destinationPath = DownloadFolder
                         End If
                         If (Right(destinationPath, 1) <> "\") Then
-                            destinationPath = Downloadedfile + "\"
+                            destinationPath = DownloadFolder + "\"
                         End If
                         sFile = destinationPath + fileName
                     End If
