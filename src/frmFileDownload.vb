@@ -11,7 +11,7 @@ Public Class frmFileDownload
     Friend ReadOnly txtPassword As New TextBox With {.UseSystemPasswordChar = True}
     Friend ReadOnly chkUseProxy As New CheckBox With {.Text = "Use proxy"}
     Friend ReadOnly txtProxyServer As New TextBox
-    Friend ReadOnly numProxyPort As New NumericUpDown With {.Maximum = 65535}
+    Friend ReadOnly numProxyPort As New NumericUpDown With {.Maximum = Net.IPEndPoint.MaxPort}
     Friend ReadOnly txtProxyUserName As New TextBox
     Friend ReadOnly txtProxyPassword As New TextBox With {.UseSystemPasswordChar = True}
     Friend WithEvents btnDownload As New Button With {.Text = "Download"}
